@@ -286,7 +286,7 @@ ErrHandler:
 		Next j
 		
 		count = 0
-		rowStartAddr = mHexArray(1).address And ROW_START_MASK
+		rowStartAddr = mHexArray(0).address And ROW_START_MASK
 		incRows = True
 		
 		For count = 0 To UBound(mHexArray)

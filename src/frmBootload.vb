@@ -85,7 +85,7 @@ Friend Class frmBootload
 			File = IO.Path.GetFileName(File)
 			firmwareCode = Mid(File, 1, 7)
 			DevCode = Mid(File, 8, 1)
-			If firmwareCode = "CYLETRA " And InStr("rt",DevCode) Then
+			If firmwareCode = "CYLETRA" And InStr("rt",DevCode) Then
 				' Characters 9 to 11 hold the version in hundredths. For example, "124" gives 124,
 				' which is shown as "1.24" after the device letter.
 				FWVer = Convert.ToInt16(CDec(Mid(File, 9, 3)))
