@@ -20,7 +20,7 @@ Module RPC
 	' True when the instrument agreed to restart in its bootloader.
 	Public Function RunBootLoader() As Boolean
 		Dim data() As Byte = {RPC_RUN_BOOTLOADER}
-		Return cpicBoot.SendGetPacket(data, 1, 255, PicBootS.MaxRetry) > 0 AndAlso data(0) = RPC_RUN_BOOTLOADER
+		Return cpicBoot.SendGetPacket(data, 1, 255, PicBootS.MaxRetry) > 0
 	End Function
 
 	Public Sub CloseRPC()

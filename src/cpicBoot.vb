@@ -41,17 +41,15 @@ Module cpicBoot
 		PicBootS.PortHandle = 0
 	End Sub
 
-	' Opens COM1, COM2, ... in turn until one answers the packet in data(0 .. sendLength - 1) with
-	' the same command. Returns that port's number and leaves it open with the reply in data; 0 when
+	' Opens COM1, COM2, ... in turn until one answers the packet in data(0 .. sendLength - 1).
+	' Returns that port's number and leaves it open with the reply in data; 0 when
 	' none answered.
 	Friend Function FindPort(ByRef data() As Byte, ByVal sendLength As Integer) As Integer
-		Dim request() As Byte = data.Clone()
 		Dim n As Integer
 		ClosePIC()
 		For n = 1 To MAX_COM_PORT
 			If OpenPort(n) Then
-				data = request.Clone()
-				If SendGetPacket(data, sendLength, 255, PicBootS.MaxRetry) > 0 AndAlso data(0) = request(0) Then Return n
+				If SendGetPacket(data, sendLength, 255, PicBootS.MaxRetry) > 0 Then Return n
 				ClosePIC()
 			End If
 		Next
@@ -76,10 +74,12 @@ Module cpicBoot
 	End Function
 
 	' Sends data(0 .. sendLength - 1) as one packet and waits PicBootS.CommTimeOut for the reply,
-	' sending again up to retries times. The reply goes into data; returns its length, or -1 when
+	' sending again up to retries times. The reply, which starts with the same command, goes into
+	' data; returns its length, or -1 when
 	' no port is open and -2 when no reply of at most maxReceive bytes came.
 	Public Function SendGetPacket(ByRef data() As Byte, ByVal sendLength As Integer, ByVal maxReceive As Integer, ByVal retries As Integer) As Integer
 		Dim frame() As Byte = FramePacket(data, sendLength)
+		Dim command As Byte = data(0)
 		Dim reply() As Byte
 		Dim attempt As Integer
 		Dim deadline As Date
@@ -89,7 +89,10 @@ Module cpicBoot
 			port.Write(frame, 0, frame.Length)
 			port.Flush()
 			deadline = Now.AddMilliseconds(PicBootS.CommTimeOut)
-			reply = ReceivePacket(Function() NextByte(deadline))
+			' A late reply to an earlier packet is passed over.
+			Do
+				reply = ReceivePacket(Function() NextByte(deadline))
+			Loop Until reply Is Nothing OrElse (reply.Length > 0 AndAlso reply(0) = command)
 			If reply IsNot Nothing AndAlso reply.Length <= maxReceive Then
 				If reply.Length > data.Length Then ReDim Preserve data(reply.Length - 1)
 				reply.CopyTo(data, 0)
