@@ -21,7 +21,7 @@ Module cpicBoot
 		Dim revents As Short
 	End Structure
 	Private Const POLLIN As Short = 1
-	Private Declare Function poll Lib "libc" (ByRef fds As PollFd, ByVal nfds As UInteger, ByVal timeout As Integer) As Integer
+	Private Declare Function poll Lib "libc" (ByRef fds As PollFd, ByVal nfds As UIntPtr, ByVal timeout As Integer) As Integer
 
 	' Finds the bootloader: the number n of the port COMn where it answered (0 for none), which
 	' stays open, with its device ID in PicBootS.DeviceCode.
@@ -75,8 +75,8 @@ Module cpicBoot
 
 	' Sends data(0 .. sendLength - 1) as one packet and waits PicBootS.CommTimeOut for the reply,
 	' sending again up to retries times. The reply, which starts with the same command, goes into
-	' data; returns its length, or -1 when
-	' no port is open and -2 when no reply of at most maxReceive bytes came.
+	' data; returns its length, or -1 when no port is open and -2 when no reply of at most
+	' maxReceive bytes came.
 	Public Function SendGetPacket(ByRef data() As Byte, ByVal sendLength As Integer, ByVal maxReceive As Integer, ByVal retries As Integer) As Integer
 		Dim frame() As Byte = FramePacket(data, sendLength)
 		Dim command As Byte = data(0)
@@ -112,7 +112,7 @@ Module cpicBoot
 			If Not OnWindows Then
 				ready.fd = port.SafeFileHandle.DangerousGetHandle().ToInt32()
 				ready.events = POLLIN
-				If poll(ready, 1, wait) <= 0 Then Return -1
+				If poll(ready, New UIntPtr(1), wait) <= 0 Then Return -1
 			End If
 			receivedCount = port.Read(received, 0, received.Length)
 			receivedPos = 0
