@@ -88,7 +88,7 @@ Module PicComms
 	' 1: done, -100: aborted, -101: a row read back differs, -1: the device did not confirm.
 	Public Function WriteRangeDevMem(ByRef HexData() As HEXDATA, ByVal WriteBlock As Integer, ByVal BytesPerAddr As Integer, ByVal WriteCmd As Byte) As Short
 		Dim rows As New SortedDictionary(Of Integer, Byte())
-		Dim rowStart, addr, j As Integer
+		Dim rowStart, addr, j, k As Integer
 		Dim data() As Byte
 		For Each record As HEXDATA In HexData
 			For j = 0 To Len(record.data) \ 2 - 1
@@ -96,8 +96,8 @@ Module PicComms
 				If Not rows.ContainsKey(rowStart) Then
 					' Blank flash reads FF FF FF 00 for each instruction.
 					rows(rowStart) = New Byte(WriteBlock - 1) {}
-					For addr = 0 To WriteBlock - 1
-						rows(rowStart)(addr) = If((addr + 1) Mod 4 = 0, 0, &HFF)
+					For k = 0 To WriteBlock - 1
+						rows(rowStart)(k) = If((k + 1) Mod 4 = 0, 0, &HFF)
 					Next
 				End If
 				rows(rowStart)(record.address + j - rowStart) = CByte("&H" & Mid(record.data, j * 2 + 1, 2))
