@@ -127,7 +127,7 @@ Module PicComms
 	End Sub
 
 	' A packet of Size bytes that starts with a command, a count and a program address.
-	Private Function Packet(ByVal Cmd As Byte, ByVal Count As Integer, ByVal Addr As Integer, ByVal Size As Integer) As Byte()
+	Friend Function Packet(ByVal Cmd As Byte, ByVal Count As Integer, ByVal Addr As Integer, ByVal Size As Integer) As Byte()
 		Dim data(Size - 1) As Byte
 		data(0) = Cmd
 		data(1) = Count

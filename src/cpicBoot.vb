@@ -26,7 +26,7 @@ Module cpicBoot
 	' Finds the bootloader: the number n of the port COMn where it answered (0 for none), which
 	' stays open, with its device ID in PicBootS.DeviceCode.
 	Public Function OpenPIC() As Integer
-		Dim data() As Byte = {CMD_READ, 1, DEVICE_ID_ADDR And &HFF, (DEVICE_ID_ADDR >> 8) And &HFF, DEVICE_ID_ADDR >> 16, 0, 0, 0, 0}
+		Dim data() As Byte = Packet(CMD_READ, 1, DEVICE_ID_ADDR, 9)
 		Dim n As Integer = FindPort(data, 5)
 		If n <> 0 Then
 			PicBootS.DeviceCode = "&H" & Hex(data(5) + data(6) * 256)

@@ -218,7 +218,7 @@ Module Tests
 		Check(True, RunBootLoader(), "restart in the bootloader")
 		Check(3, cpicBoot.OpenPIC(), "port")
 		For Each record In hexArray
-			data = {CMD_READ, record.datLen \ 4, (record.address \ 2) And &HFF, record.address \ 512, 0}
+			data = Packet(CMD_READ, record.datLen \ 4, record.address \ 2, 5)
 			cpicBoot.SendGetPacket(data, 5, 255, 0)
 			Check(record.data, String.Concat(data.Skip(5).Select(Function(b) b.ToString("X2"))), "memory at " & Hex(record.address \ 2))
 		Next
