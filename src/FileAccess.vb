@@ -123,7 +123,7 @@ ErrHandler:
         ' THIS CATCHES ERRORS THROUGHOUT THE ROUTINE
         Err.Clear()
         ValidateHEXFile = -6
-		If fsoVersion Then fsoVersion.Close()
+		If Not fsoVersion Is Nothing Then fsoVersion.Close()
 	End Function
 	
     
@@ -204,6 +204,7 @@ ErrHandler:
 		Dim fs, fsoVersion As Object
 		Dim rowStartAddr As Integer
 		Dim rowOffset As Short
+		Dim rowLen As Short
 		
 		Dim rowData(255) As Byte
 		Dim j As Short
@@ -270,6 +271,7 @@ ErrHandler:
 		Next   'End of loop through file
 		
 		ReDim Preserve mHexArray(count - 1)
+		If count = 0 Then Exit Function
 		
 		'Sort HEX
 		
@@ -340,20 +342,21 @@ ErrHandler:
 					End If
 					
 					'Record any data that runs past the end of this block
+					rowLen = mHexArray(count).datLen
 					If (mHexArray(count).address + mHexArray(count).datLen - rowStartAddr) > 255 Then
 						' A record crossing the end of the 256-byte row is split. For address
 						' &H1F8 with 16 bytes, contData = &HF8 + 16 - 256 = 8, so 8 bytes go in
 						' this row and the last 8 wait in tempArr for the next row.
 						contData = CShort(LOWER_BYTE_MASK And mHexArray(count).address) + mHexArray(count).datLen - 256
-						mHexArray(count).datLen = mHexArray(count).datLen - contData
+						rowLen = mHexArray(count).datLen - contData
 						For j = 0 To contData - 1
-							tempArr(j) = Val("&H" & Mid(mHexArray(count).data, j * 2 + 1 + mHexArray(count).datLen * 2, 2))
+							tempArr(j) = Val("&H" & Mid(mHexArray(count).data, j * 2 + 1 + rowLen * 2, 2))
 						Next j
 					End If
 					
 					'Copy the data of this line into the block
 					rowOffset = mHexArray(count).address And &HFF
-					For j = 0 To mHexArray(count).datLen - 1
+					For j = 0 To rowLen - 1
 						rowData(rowOffset) = Val("&H" & Mid(mHexArray(count).data, j * 2 + 1, 2))
 						rowOffset = rowOffset + 1
 						' Every fourth byte is left out of this test, so a row counts as holding

@@ -367,6 +367,7 @@ Core_Error:
 					Case Else
 						StatusBar1.Items(PANEL_STATUS).Text = STATUS_WRITE_FAILURE
 						Label1.Text="Please cycle power, and try again."
+						SetDisplayMode(MODE_DONE)
 						Me.Cursor = System.Windows.Forms.Cursors.Default
 						Exit Sub
 				End Select

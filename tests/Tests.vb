@@ -145,6 +145,10 @@ Module Tests
 			Check(CShort(c.Key), ValidateHEXFile("rules.hex"), "code")
 		Next
 		Check(CShort(-6), ValidateHEXFile("missing.hex"), "missing file")
+		' 128 bytes of FF overflow the checksum sum after the file is open; it must still be closed.
+		HexFiles({Record(0, 0, Enumerable.Repeat(CByte(&HFF), 128).ToArray()), Record(0, 1)}, "rules.hex")
+		Check(CShort(-6), ValidateHEXFile("rules.hex"), "error after opening")
+		IO.File.Open("rules.hex", IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.None).Close()
 	End Sub
 
 	Sub TestImportSortsRecordsUnderTheirUpperAddress()
@@ -155,11 +159,14 @@ Module Tests
 		Check("07080900", records(2).data, "data")
 	End Sub
 
-	Sub TestImportOneRecord()
+	Sub TestImportOneRecordOrNone()
 		Dim records() As HEXDATA = Nothing
 		HexFiles({Record(&H2000, 0, 1, 2, 3, 0), Record(0, 1)}, "rules.hex")
 		Check(CShort(1), ImportP24HEXFile("rules.hex", records), "result")
 		Check(1, records.Length, "records")
+		HexFiles({Record(0, 1)}, "rules.hex")
+		Check(CShort(1), ImportP24HEXFile("rules.hex", records), "result without data")
+		Check(0, records.Length, "no records")
 	End Sub
 
 	Sub TestPacketsCarryEveryByteValue()
