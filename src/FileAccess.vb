@@ -41,47 +41,47 @@ Module FileAccess
 		
         On Error GoTo ErrHandler
 
-        Dim ra As Short
+        Dim recordType As Short
 		Dim phyAddr As Integer
 		Dim pData As String
 		Dim cs, dataLen As Short
-		Dim datI, fsoVersion As Object
+		Dim datI, inputHEXFile As Object
 		Dim fs As Object
-        Dim Temp As Short
+        Dim firstChar As Short
 
 		'Create the file system object
 		fs = CreateObject("Scripting.FileSystemObject")
         ' Relative paths resolve against the application folder. Arguments 1, False, 0 open the
         ' file for reading, without creating it, as ASCII.
         ChDir(My.Application.Info.DirectoryPath)
-        fsoVersion = fs.OpenTextFile(InHEXFile, 1, False, 0)
+        inputHEXFile = fs.OpenTextFile(InHEXFile, 1, False, 0)
 		
 		' Check for an empty file
-        If fsoVersion.AtEndOfStream = True Then
+        If inputHEXFile.AtEndOfStream = True Then
 			ValidateHEXFile = -1
-			fsoVersion.Close()
+			inputHEXFile.Close()
 			Exit Function
 		End If
 
 		' While data left to toss away
-        Do While fsoVersion.AtEndOfStream <> True
+        Do While inputHEXFile.AtEndOfStream <> True
             ' Read a row of data from the hex file
-            pData = fsoVersion.ReadLine
-            ra = 0
+            pData = inputHEXFile.ReadLine
+            recordType = 0
             ' An empty line counts as a space
             If Mid(pData, 1, 1) = "" Then
                 ' Asc fails on an empty string, so a blank line takes the space code and is
                 ' skipped.
-                Temp = 32
+                firstChar = 32
             Else
-                Temp = Asc(Mid(pData, 1, 1))
+                firstChar = Asc(Mid(pData, 1, 1))
             End If
-            Select Case Temp
+            Select Case firstChar
                 ' Characters 8 and 9 hold the record type. Type 01 ends the scan once its checksum
                 ' passes.
                 Case 58 ' ":"
                     ' We must find the end of file record ":00000001" somewhere in the file before errors begin
-                    ra = Val("&H" & Mid(pData, 8, 2))
+                    recordType = Val("&H" & Mid(pData, 8, 2))
                     ' Convert the rest of the hex line to decimal values
                     dataLen = Val("&H" & (Mid(pData, 2, 2)))
                     phyAddr = Val("&H" & (Mid(pData, 4, 4))) And LOWER_WORD_MASK
@@ -93,7 +93,7 @@ Module FileAccess
                     ' Check that checksum is good (lower byte must be 0 when added to checksum)
                     If (cs And LOWER_BYTE_MASK) Then
                         ValidateHEXFile = -3
-                        fsoVersion.Close()
+                        inputHEXFile.Close()
                         Exit Function
                     End If
 
@@ -101,13 +101,13 @@ Module FileAccess
                 Case 13, 10 ' Allow end of line characters
                 Case Else
                     ValidateHEXFile = -4
-                    fsoVersion.Close()
+                    inputHEXFile.Close()
                     Exit Function
             End Select
-            If ra = 1 Then Exit Do ' Exit loop if end of file record is found
-            If fsoVersion.AtEndOfStream = True Then
+            If recordType = 1 Then Exit Do ' Exit loop if end of file record is found
+            If inputHEXFile.AtEndOfStream = True Then
                 ValidateHEXFile = -5
-                fsoVersion.Close()
+                inputHEXFile.Close()
                 Exit Function
             End If
 		Loop 
@@ -115,7 +115,7 @@ Module FileAccess
 		' Are we prematurely at the end of file?
         If ValidateHEXFile <> -2 Then ValidateHEXFile = 1
 
-		fsoVersion.Close()
+		inputHEXFile.Close()
         Exit Function
 		
 ' Any runtime error, including a missing file, returns -6.
@@ -123,27 +123,27 @@ ErrHandler:
         ' THIS CATCHES ERRORS THROUGHOUT THE ROUTINE
         Err.Clear()
         ValidateHEXFile = -6
-		If Not fsoVersion Is Nothing Then fsoVersion.Close()
+		If Not inputHEXFile Is Nothing Then inputHEXFile.Close()
 	End Function
 	
     
     Public Function ConvertHEX(ByRef InHEXFile As String, ByRef OutHEXFile As String) As Short
 
 		' Loops through all the rows and columns of HEX data in file
-		Dim phyAddrHi, datLen As Short
-		Dim phyAddrLo, cfgId As Integer
+		Dim recordType, datLen As Short
+		Dim phyAddrLo, upperAddr As Integer
 		Dim j As Object
 		Dim data, pData As String
 		Dim fs As Object
 		Dim inputHEXFile As Object
-		Dim tempInt As Object
+		Dim outputHEXFile As Object
 		Dim arrHEX(256) As Byte
 		
 		'Create the file system object
 		fs = CreateObject("Scripting.FileSystemObject")
         ChDir(My.Application.Info.DirectoryPath)
         inputHEXFile = fs.OpenTextFile(InHEXFile, 1, False, 0)
-		tempInt = fs.CreateTextFile(OutHEXFile, True)
+		outputHEXFile = fs.CreateTextFile(OutHEXFile, True)
 		
 		' While data left to toss away
 		Do While inputHEXFile.AtEndOfStream <> True
@@ -152,12 +152,11 @@ ErrHandler:
 			pData = inputHEXFile.ReadLine
 			If Mid(pData, 1, 1) = ":" Then
 				datLen = Val("&H" & Mid(pData, 2, 2))
-				' Despite the name, this holds the record type field.
-				phyAddrHi = Val("&H" & Mid(pData, 8, 2))
-				phyAddrLo = Val("&H" & Mid(pData, 4, 4)) And &HFFFF
+				recordType = Val("&H" & Mid(pData, 8, 2))
+				phyAddrLo = Val("&H" & Mid(pData, 4, 4)) And LOWER_WORD_MASK
 				data = Mid(pData, 10, datLen * 2)
 				
-				Select Case phyAddrHi
+				Select Case recordType
 					Case 0 'data row
 						    For j = 0 To datLen - 1
 							    arrHEX(j) = CByte(Val("&H" & (Mid(data, j * 2 + 1, 2))))
@@ -170,14 +169,14 @@ ErrHandler:
 					Case 2
 					Case 3
 					Case 4 ' Extended Linear Address Record
-						cfgId = Val("&H" & data)        ' configuration id
+						upperAddr = Val("&H" & data)
 				End Select
             End If
 		Loop
 		
 		' Close the file handles
         inputHEXFile.Close()
-        tempInt.Close()
+        outputHEXFile.Close()
     End Function
 		
 	''' <summary>
@@ -195,13 +194,13 @@ ErrHandler:
 		'See Also: QuickSortHEX
 		'************************************************************************************************************
 		
-		Dim I, count As Short
-		Dim data0, phyAddrLo As Integer
-		Dim phyAddrHi, dataLen As Byte
-		Dim data, blockData As String
-		Dim temp_Renamed As Integer
+		Dim i, count As Short
+		Dim upperAddr, phyAddrLo As Integer
+		Dim recordType, dataLen As Byte
+		Dim data As String
+		Dim byteAddr As Integer
 		Dim fileData() As String
-		Dim fs, fsoVersion As Object
+		Dim fs, inputHEXFile As Object
 		Dim rowStartAddr As Integer
 		Dim rowOffset As Short
 		Dim rowLen As Short
@@ -209,13 +208,13 @@ ErrHandler:
 		Dim rowData(255) As Byte
 		Dim j As Short
 		Dim contData As Byte
-		Dim tempArr() As Byte
-		Dim incRows As Boolean
+		Dim contBytes() As Byte
+		Dim rowBlank As Boolean
 		Dim tempLine As String
 		
 		tempLine = ""
 		
-		ReDim tempArr(16)
+		ReDim contBytes(16)
 		
 		' If the file is valid then proceed to read it
 		
@@ -227,15 +226,15 @@ ErrHandler:
 		
 		'Create the file system object
 		fs = CreateObject("Scripting.FileSystemObject")
-		fsoVersion = fs.OpenTextFile(InHEXFile, 1, False, 0)
+		inputHEXFile = fs.OpenTextFile(InHEXFile, 1, False, 0)
 		
 		' The text is split on CRLF after dropping its last two characters, so a final CRLF gives
 		' no empty last line. Lines must be CRLF separated.
-		data = fsoVersion.ReadAll
+		data = inputHEXFile.ReadAll
 		
 		'Close handle to original file
 		fileData = Split(Left(data, Len(data) - 2), vbCrLf)
-		fsoVersion.Close()
+		inputHEXFile.Close()
 		
 		' The line count is an upper bound; the array is trimmed to the number of data records
 		' below.
@@ -248,23 +247,22 @@ ErrHandler:
 			dataLen = Val("&H" & (Mid(fileData(i), 2, 2)))
 			' The trailing "&" makes Val return a Long, so "FFFF" gives 65535 instead of -1.
 			phyAddrLo = Val("&H" & (Mid(fileData(i), 4, 4) & "&")) And LOWER_WORD_MASK
-			phyAddrHi = Val("&H" & (Mid(fileData(i), 8, 2)))
-			blockData = Mid(fileData(i), 10, dataLen * 2)
+			recordType = Val("&H" & (Mid(fileData(i), 8, 2)))
 			
-			Select Case phyAddrHi
+			Select Case recordType
 				Case 1 ' end of file record
 					Exit For
 				Case 0 ' data record
 					' The absolute address is the upper word from the last type 04 record times
 					' 65536 plus the 16-bit offset. With upper word 1 and offset &H2000 it is
 					' &H12000.
-					mHexArray(count).address = data0 * 65536 + (phyAddrLo And LOWER_WORD_MASK)
+					mHexArray(count).address = upperAddr * 65536 + (phyAddrLo And LOWER_WORD_MASK)
 					mHexArray(count).data = Mid(fileData(i), 10, dataLen * 2)
 					mHexArray(count).datLen = dataLen
 					count = count + 1
 				Case 4
 					' resets for subsequent data rows
-					data0 = Val("&H" & (Mid(fileData(i), 10, 4) & "&")) And LOWER_WORD_MASK
+					upperAddr = Val("&H" & (Mid(fileData(i), 10, 4) & "&")) And LOWER_WORD_MASK
 				Case 2
 					' THIS SHOULD NEVER HAPPEN!!
 			End Select   'End of physical addr high case
@@ -289,32 +287,32 @@ ErrHandler:
 		
 		count = 0
 		rowStartAddr = mHexArray(0).address And ROW_START_MASK
-		incRows = True
+		rowBlank = True
 		
 		For count = 0 To UBound(mHexArray)
 			System.Windows.Forms.Application.DoEvents()
 			' Bits 16 to 24 of the address. Only values 0 to 253 are gathered into rows; higher
 			' ones are skipped.
-			data0 = (mHexArray(count).address And UPPER_BYTE_MASK2) / 2 ^ 16
+			upperAddr = (mHexArray(count).address And UPPER_BYTE_MASK2) / 2 ^ 16
 			
-			Select Case data0
+			Select Case upperAddr
 				Case 0 To 253
 					' A record more than 255 bytes past the row start ends the current row. That
-					' row is formatted only if incRows is False.
+					' row is formatted only if rowBlank is False.
 					If (mHexArray(count).address - rowStartAddr) > 255 Then
-						temp_Renamed = rowStartAddr
+						byteAddr = rowStartAddr
 						
 						'Check to see if previous block had any useful data
-						If (incRows = False) Then
+						If (rowBlank = False) Then
 							For j = 0 To 255
 								If (j Mod 16 = 0) Then
-									tempLine = Dec2Hex(temp_Renamed, 6) & " "
+									tempLine = Dec2Hex(byteAddr, 6) & " "
 								End If
 								tempLine = tempLine & Dec2Hex(rowData(j), 2) & " "
-								temp_Renamed = temp_Renamed + 1
+								byteAddr = byteAddr + 1
 							Next 
 							
-							incRows = True
+							rowBlank = True
 						End If
 					
 						'Start a new block
@@ -331,10 +329,10 @@ ErrHandler:
 						For j = 0 To contData - 1
 							' Bytes carried over from the split record fill the start of the new
 							' row.
-							rowData(j) = tempArr(j)
-							'Check to see of any real data exists in tempArr - if so, we must still write this block out
+							rowData(j) = contBytes(j)
+							'Check to see of any real data exists in contBytes - if so, we must still write this block out
 							If ((j + 1) Mod 4 <> 0) Then
-								If tempArr(j) <> &HFFS Then incRows = False
+								If contBytes(j) <> &HFFS Then rowBlank = False
 							End If
 						Next j
 					
@@ -346,23 +344,23 @@ ErrHandler:
 					If (mHexArray(count).address + mHexArray(count).datLen - rowStartAddr) > 255 Then
 						' A record crossing the end of the 256-byte row is split. For address
 						' &H1F8 with 16 bytes, contData = &HF8 + 16 - 256 = 8, so 8 bytes go in
-						' this row and the last 8 wait in tempArr for the next row.
-						contData = CShort(LOWER_BYTE_MASK And mHexArray(count).address) + mHexArray(count).datLen - 256
+						' this row and the last 8 wait in contBytes for the next row.
+						contData = (LOWER_BYTE_MASK And mHexArray(count).address) + mHexArray(count).datLen - 256
 						rowLen = mHexArray(count).datLen - contData
 						For j = 0 To contData - 1
-							tempArr(j) = Val("&H" & Mid(mHexArray(count).data, j * 2 + 1 + rowLen * 2, 2))
+							contBytes(j) = Val("&H" & Mid(mHexArray(count).data, j * 2 + 1 + rowLen * 2, 2))
 						Next j
 					End If
 					
 					'Copy the data of this line into the block
-					rowOffset = mHexArray(count).address And &HFF
+					rowOffset = mHexArray(count).address And LOWER_BYTE_MASK
 					For j = 0 To rowLen - 1
 						rowData(rowOffset) = Val("&H" & Mid(mHexArray(count).data, j * 2 + 1, 2))
 						rowOffset = rowOffset + 1
 						' Every fourth byte is left out of this test, so a row counts as holding
 						' data only when one of the other bytes is not FF.
 						If ((j + 1) Mod 4 <> 0) Then
-							If Val("&H" & Mid(mHexArray(count).data, j * 2 + 1, 2)) <> 255 Then incRows = False
+							If Val("&H" & Mid(mHexArray(count).data, j * 2 + 1, 2)) <> 255 Then rowBlank = False
 						End If
 					Next j
 			
@@ -374,16 +372,16 @@ ErrHandler:
 			End Select
 		Next count
 		
-		temp_Renamed = rowStartAddr
+		byteAddr = rowStartAddr
 		
 		'Check to see if previous block had any useful data
-		If (incRows = False) Then
+		If (rowBlank = False) Then
 			For j = 0 To 255
 				If (j Mod 16 = 0) Then
-					tempLine = Dec2Hex(temp_Renamed, 6) & " "
+					tempLine = Dec2Hex(byteAddr, 6) & " "
 				End If
 				tempLine = tempLine & Dec2Hex(rowData(j), 2) & " "
-				temp_Renamed = temp_Renamed + 1
+				byteAddr = byteAddr + 1
 			Next 
 		End If
 	End Function
