@@ -300,7 +300,7 @@ Resize_Error:
 		PicComms.PICBootS.DeviceType = 2
         
 		'Get the reset vector and boot delay command
-		bRxData(0) = 1
+		bRxData(0) = CMD_READ
 		bRxData(1) = 2
 		bRxData(2) = 0
 		bRxData(3) = 0
@@ -376,7 +376,7 @@ Core_Error:
 				
 				' -100 means aborted and -101 means a verify error was reported; only 1 leads to
 				' the confirm command.
-				Select Case WriteRangeDevMem(hexArray, PicComms.PICBootS.DeviceWrtBlock, PicComms.PicBootS.DevBytesPerAddr, &H2S)
+				Select Case WriteRangeDevMem(hexArray, PicComms.PICBootS.DeviceWrtBlock, PicComms.PicBootS.DevBytesPerAddr, CMD_WRITE)
 					Case - 100
 						StatusBar1.Items(PANEL_STATUS).Text = STATUS_ABORT
 						SetDisplayMode(MODE_DONE)
@@ -397,7 +397,7 @@ Core_Error:
 				If Not WriteFail Then
 					' Command 8 confirms the written firmware. Run mode and disconnect follow only
 					' if it succeeds, and Exit Select then skips the MODE_DONE step below.
-					b(0) = 8
+					b(0) = CMD_VERIFY_OK
 					Value = cpicBoot.SendGetPacket(b, 1, 255, 5)
 					If Value < 0 Then
 						StatusBar1.Items(PANEL_STATUS).Text = STATUS_VERIFYOK_ERROR
@@ -439,34 +439,34 @@ Core_Error:
 		Select Case DspMode
             Case MODE_CONNECTED_IDLE
                 Label2.Text = "If you want to proceed, then click 'Write Device'"
-                Toolbar1.Items(3).Enabled = True
-                Toolbar1.Items(5).Enabled = True
-                CType(Toolbar1.Items(0), System.Windows.Forms.ToolStripButton).Checked = True
+                Toolbar1.Items(TOOL_Write).Enabled = True
+                Toolbar1.Items(TOOL_Run).Enabled = True
+                CType(Toolbar1.Items(TOOL_Connect), System.Windows.Forms.ToolStripButton).Checked = True
                 If PicComms.PICBootS.DeviceType <> 2 Then
-                    Toolbar1.Items(0).Enabled = False
+                    Toolbar1.Items(TOOL_Connect).Enabled = False
                 End If
             Case MODE_WORKING
                 Label2.Text = "Please wait for programming to complete"
-                Toolbar1.Items(0).Enabled = False
-                Toolbar1.Items(3).Enabled = False
-                Toolbar1.Items(5).Enabled = False
-                CType(Toolbar1.Items(0), System.Windows.Forms.ToolStripButton).Checked = True
+                Toolbar1.Items(TOOL_Connect).Enabled = False
+                Toolbar1.Items(TOOL_Write).Enabled = False
+                Toolbar1.Items(TOOL_Run).Enabled = False
+                CType(Toolbar1.Items(TOOL_Connect), System.Windows.Forms.ToolStripButton).Checked = True
             Case MODE_DONE
-                Toolbar1.Items(0).Enabled = True
-                Toolbar1.Items(3).Enabled = True
-                Toolbar1.Items(5).Enabled = True
-                CType(Toolbar1.Items(0), System.Windows.Forms.ToolStripButton).Checked = True
+                Toolbar1.Items(TOOL_Connect).Enabled = True
+                Toolbar1.Items(TOOL_Write).Enabled = True
+                Toolbar1.Items(TOOL_Run).Enabled = True
+                CType(Toolbar1.Items(TOOL_Connect), System.Windows.Forms.ToolStripButton).Checked = True
             Case MODE_NOT_CONNECTED
-                Toolbar1.Items(0).Enabled = True
-                Toolbar1.Items(3).Enabled = False
-                Toolbar1.Items(5).Enabled = False
-                CType(Toolbar1.Items(0), System.Windows.Forms.ToolStripButton).Checked = False
+                Toolbar1.Items(TOOL_Connect).Enabled = True
+                Toolbar1.Items(TOOL_Write).Enabled = False
+                Toolbar1.Items(TOOL_Run).Enabled = False
+                CType(Toolbar1.Items(TOOL_Connect), System.Windows.Forms.ToolStripButton).Checked = False
                 Me.Cursor = System.Windows.Forms.Cursors.Default
             Case Else
-                Toolbar1.Items(0).Enabled = True
-                Toolbar1.Items(3).Enabled = True
-                Toolbar1.Items(5).Enabled = True
-                CType(Toolbar1.Items(0), System.Windows.Forms.ToolStripButton).Checked = False
+                Toolbar1.Items(TOOL_Connect).Enabled = True
+                Toolbar1.Items(TOOL_Write).Enabled = True
+                Toolbar1.Items(TOOL_Run).Enabled = True
+                CType(Toolbar1.Items(TOOL_Connect), System.Windows.Forms.ToolStripButton).Checked = False
 		End Select
 	End Sub
 
