@@ -88,7 +88,7 @@ Friend Class frmBootload
 			If firmwareCode = "CYLETRA" And InStr("rt",DevCode) Then
 				' Characters 9 to 11 hold the version in hundredths. For example, "124" gives 124,
 				' which is shown as "1.24" after the device letter.
-				FWVer = Convert.ToInt16(CDec(Mid(File, 9, 3)))
+				FWVer = CShort(Mid(File, 9, 3))
 			End If
 			' Keep only the highest version found; that file becomes the one imported and written.
 			If FWVer > NewFirmwareVer Then
