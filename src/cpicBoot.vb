@@ -68,7 +68,6 @@ Module cpicBoot
 		Catch ex As IO.IOException
 			Return False
 		End Try
-		receivedPos = receivedCount
 		SetWaitTimeouts(PicBootS.CommTimeOut)
 		Return True
 	End Function
